@@ -1,7 +1,7 @@
 <%@ Page AutoEventWireup="false" Inherits="Promotions_Promotion_Setup" %>
 <!DOCTYPE html>
 <html>
-<head><title>Promotion Setup</title></head>
+<head><meta charset="utf-8" /><title>Promotion Setup</title></head>
 <body>
 <form id="PromotionSetup" runat="server">
     <div><asp:Label ID="LangList" runat="server" /></div>
