@@ -30,7 +30,7 @@ GRANT ALL ON pos.* TO 'pos'@'127.0.0.1';
 SQL
 mariadb --socket="$RUN/mysql.sock" pos <db/schema.sql
 
-MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000 >"$RUN/fastcgi.log" 2>&1 &
+fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000 >"$RUN/fastcgi.log" 2>&1 &
 cat >"$RUN/nginx.conf" <<CONF
 daemon off;
 pid $RUN/nginx.pid;
@@ -52,7 +52,9 @@ http {
 }
 CONF
 nginx -c "$RUN/nginx.conf" &
-for i in $(seq 60); do (exec 3<>/dev/tcp/127.0.0.1/9000) 2>/dev/null && break; sleep 1; done
+for port in 9000 8080; do
+    for i in $(seq 60); do (exec 3<>/dev/tcp/127.0.0.1/$port) 2>/dev/null && break; sleep 1; done
+done
 echo "Serving on http://127.0.0.1:8080/ (sign in at http://127.0.0.1:8080/login.aspx)"
 
 if [ "$1" = test ]; then
