@@ -208,8 +208,7 @@ Public Class Promotions_Promotion_Setup
                 DeletePromotion(objCnn, objDB, PriceGroupID)
                 ViewReport()
             Case "ActivePro"
-                Dim row = Result.DataKeys(Integer.Parse(e.CommandArgument.ToString))
-                Dim PriceGroupID As Integer = CInt(row.Value.ToString)
+                Dim PriceGroupID As Integer = CInt(Request.QueryString("PriceGroupID"))
                 ActivatePromotion(objCnn, objDB, PriceGroupID, CInt(Request.QueryString("ChangeActivateValue")))
                 ViewReport()
             Case Else

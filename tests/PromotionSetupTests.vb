@@ -98,19 +98,22 @@ Public Class PromotionSetupTests
         End Try
     End Sub
 
-    <Fact> Sub RowLinkActivatesAndDeactivates()
+    <Fact> Sub RowLinkActivatesAndDeactivatesThatPromotionOnly()
         Try
             Dim Page = GetPage("promotion_setup.aspx")
-            Dim Link = WebUtility.HtmlDecode(Regex.Match(Row(Page, "Set Lunch"), "promotion_setup\.aspx\?action=activation[^&]*&amp;[^&]*&amp;ChangeActivateValue=\d").Value)
-            Assert.EndsWith("PriceGroupID=1&ChangeActivateValue=0", Link)
+            Page = PostBack("promotion_setup.aspx", Page, Choose("0"))
+            Dim Link = WebUtility.HtmlDecode(Regex.Match(Row(Page, "Member 20 Off"), "promotion_setup\.aspx\?action=activation[^&]*&amp;[^&]*&amp;ChangeActivateValue=\d").Value)
+            Assert.EndsWith("PriceGroupID=3&ChangeActivateValue=1", Link)
             Page = PostBack(Link, Page, "__EVENTTARGET", "Result$ctl02$lbnActivePro")
-            Assert.Equal(0, Sql("SELECT Activated FROM promotionpricegroup WHERE PriceGroupID = 1"))
-            Assert.Contains("crossbl.gif", Row(Page, "Set Lunch")) : Assert.Contains(">Activate</a>", Row(Page, "Set Lunch"))
-            Page = GetPage("promotion_setup.aspx?action=activation&PriceGroupID=1&ChangeActivateValue=1")
-            Assert.Equal(1, Sql("SELECT Activated FROM promotionpricegroup WHERE PriceGroupID = 1"))
-            Assert.Contains("checkbl.gif", Row(Page, "Set Lunch"))
+            Assert.Equal({"Staff Commission", "Weekend Drinks"}, Names(Page))
+            Assert.Equal("3", Sql("SELECT GROUP_CONCAT(PriceGroupID) FROM promotionpricegroup WHERE PriceGroupID IN (3, 5, 7) AND Activated = 1"))
+            Page = GetPage("promotion_setup.aspx")
+            Assert.Contains("checkbl.gif", Row(Page, "Member 20 Off")) : Assert.Contains(">Deactivate</a>", Row(Page, "Member 20 Off"))
+            Page = GetPage("promotion_setup.aspx?action=activation&PriceGroupID=3&ChangeActivateValue=0")
+            Assert.Equal(0, Sql("SELECT Activated FROM promotionpricegroup WHERE PriceGroupID = 3"))
+            Assert.Contains("crossbl.gif", Row(Page, "Member 20 Off"))
         Finally
-            Sql("UPDATE promotionpricegroup SET Activated = 1 WHERE PriceGroupID = 1")
+            Sql("UPDATE promotionpricegroup SET Activated = 0 WHERE PriceGroupID IN (3, 5, 7)")
         End Try
     End Sub
 
