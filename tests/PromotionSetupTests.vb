@@ -68,8 +68,6 @@ Public Class PromotionSetupTests
         Assert.Contains("Promotion_Level.aspx?PriceGroupID=4&NPromotionBaseOn=2", Buy) : Assert.Contains("PromoType=2 '", Buy)
         Assert.Contains("config_products.aspx?LinkID=5&TypeID=100", Staff) : Assert.Contains(">N/A<", Staff)
         Assert.Contains("select_products.aspx?LinkID=1&TypeID=2", Lunch)
-        Page = PostBack("promotion_setup.aspx", Page, "__EVENTTARGET", "Result", "__EVENTARGUMENT", "Page$2")
-        Assert.Contains(">Expired</span>", Row(Page, "New Year Sale"))
     End Sub
 
     <Fact> Sub DropdownShowsOnlyActivatedOrDeactivated()
@@ -78,11 +76,12 @@ Public Class PromotionSetupTests
         Assert.Equal({"Member 20 Off", "Staff Commission", "Weekend Drinks"}, Names(PostBack("promotion_setup.aspx", Page, Choose("0"))))
     End Sub
 
-    <Fact> Sub NextPageShowsTheRest()
+    <Fact> Sub NextPageShowsTheRestWithTheirStatus()
         Dim Page = GetPage("promotion_setup.aspx")
         Assert.Equal(5, Names(Page).Length)
         Page = PostBack("promotion_setup.aspx", Page, "__EVENTTARGET", "Result", "__EVENTARGUMENT", "Page$2")
         Assert.Equal({"New Year Sale", "Weekend Drinks"}, Names(Page))
+        Assert.Contains(">Expired</span>", Row(Page, "New Year Sale"))
     End Sub
 
     <Fact> Sub DeleteRemovesThatPromotionOnly()
