@@ -295,7 +295,7 @@ Public Class Promotions_Promotion_Setup
                             DataBinder.Eval(e.Row.DataItem, "PriceGroupID").ToString & "&PromoType=1', '', 'width=800,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=0' ); newWindow.focus()"">" & lb3.Text & "</a>"
                 End If
                 LnkEdit.PostBackUrl = "Promotion_Price_Edit.aspx?PriceGroupID=" & DataBinder.Eval(e.Row.DataItem, "PriceGroupID").ToString
-                LnkDeleted.Attributes.Add("OnClick", "javascript:return confirm('Do you want to remove promotions : " + DataBinder.Eval(e.Row.DataItem, "PromotionPriceName") & "')")
+                LnkDeleted.Attributes.Add("OnClick", "javascript:return confirm('Do you want to remove promotions : " + HttpUtility.JavaScriptStringEncode(DataBinder.Eval(e.Row.DataItem, "PromotionPriceName")) & "')")
                 LnkDeleted.CommandName = "Deleted"
                 Dim strURLHttp As String = "promotion_setup.aspx?action=activation&PriceGroupID=" & DataBinder.Eval(e.Row.DataItem, "PriceGroupID").ToString & "&ChangeActivateValue=" & DataBinder.Eval(e.Row.DataItem, "ActivePermission").ToString & ""
                 lbnActivePro.PostBackUrl = strURLHttp

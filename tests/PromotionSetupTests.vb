@@ -86,14 +86,17 @@ Public Class PromotionSetupTests
 
     <Fact> Sub DeleteRemovesThatPromotionOnly()
         Try
-            Dim Page = PostBack("promotion_setup.aspx", GetPage("promotion_setup.aspx"), "Result$ctl03$LnkDeleted.x", "1", "Result$ctl03$LnkDeleted.y", "1")
+            Sql("UPDATE promotionpricegroup SET PromotionPriceName = 'Chef''s Lunch' WHERE PriceGroupID = 1")
+            Dim Page = GetPage("promotion_setup.aspx")
+            Assert.Contains("confirm('Do you want to remove promotions : Chef\u0027s Lunch')", WebUtility.HtmlDecode(Page))
+            Page = PostBack("promotion_setup.aspx", Page, "Result$ctl03$LnkDeleted.x", "1", "Result$ctl03$LnkDeleted.y", "1")
             Assert.DoesNotContain("Happy Hour 10%", Names(Page))
             Assert.Equal("2", Sql("SELECT GROUP_CONCAT(PriceGroupID) FROM promotionpricegroup WHERE Deleted = 1"))
             Page = GetPage("promotion_setup.aspx?action=delete&PriceGroupID=4")
             Assert.DoesNotContain("Buy 2 Get 1", Names(Page))
             Assert.Equal("2,4", Sql("SELECT GROUP_CONCAT(PriceGroupID ORDER BY PriceGroupID) FROM promotionpricegroup WHERE Deleted = 1"))
         Finally
-            Sql("UPDATE promotionpricegroup SET Deleted = 0")
+            Sql("UPDATE promotionpricegroup SET Deleted = 0, PromotionPriceName = IF(PriceGroupID = 1, 'Set Lunch', PromotionPriceName)")
         End Try
     End Sub
 
