@@ -44,6 +44,9 @@ Public Class Promotions_Promotion_Setup
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If User.Identity.IsAuthenticated Then
+            If Session("Token") Is Nothing Then Session("Token") = Guid.NewGuid.ToString
+            If IsPostBack AndAlso ViewState("Token") <> Session("Token") Then Throw New InvalidOperationException("The page was not posted from this session.")
+            ViewState("Token") = Session("Token")
             Try
                 objCnn = objDB.EstablishConnection
                 Dim DCurrency As DataTable = getProp.PropertyInfo(1, objCnn)
@@ -55,6 +58,7 @@ Public Class Promotions_Promotion_Setup
 
                 INVC = Util.GetCultureByLangID(Session("LangID"), objCnn)
                 Dim FileName As String = System.IO.Path.GetFileName(Request.ServerVariables("SCRIPT_NAME"))
+                If Not Request.QueryString("action") Is Nothing Then PromotionSetup.Action = FileName
                 Dim strTmp As String = ""
                 Dim dtLangText As DataTable
                 Dim dtPage As DataTable
@@ -65,7 +69,7 @@ Public Class Promotions_Promotion_Setup
                 LangList.Text = strTmp
 
                 SetLanguage()
-                If (IsNumeric(Request.QueryString("PriceGroupID"))) Then
+                If IsPostBack AndAlso IsNumeric(Request.QueryString("PriceGroupID")) Then
                     If (Request.QueryString("action") = "delete") Then
                         DeletePromotion(objCnn, objDB, CInt(Request.QueryString("PriceGroupID")))
                         ViewReport()

@@ -46,6 +46,10 @@ Public Class PromotionSetupTests
         Return Regex.Match(Page, "<tr>\s*<td>" & Regex.Escape(Name) & "</td>.*?</tr>", RegexOptions.Singleline).Value
     End Function
 
+    Shared Function FormAction(ByVal Page As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(Page, "<form [^>]*action=""([^""]*)""").Groups(1).Value)
+    End Function
+
     Shared Function Choose(ByVal Value As String) As String()
         Return {"__EVENTTARGET", "ddlActivated", "ddlActivated", Value}
     End Function
@@ -92,7 +96,11 @@ Public Class PromotionSetupTests
             Page = PostBack("promotion_setup.aspx", Page, "Result$ctl03$LnkDeleted.x", "1", "Result$ctl03$LnkDeleted.y", "1")
             Assert.DoesNotContain("Happy Hour 10%", Names(Page))
             Assert.Equal("2", Sql("SELECT GROUP_CONCAT(PriceGroupID) FROM promotionpricegroup WHERE Deleted = 1"))
+            ' A link alone deletes nothing, nor does the next postback of the page it opens.
             Page = GetPage("promotion_setup.aspx?action=delete&PriceGroupID=4")
+            PostBack(FormAction(Page), Page, Choose("1"))
+            Assert.Equal("2", Sql("SELECT GROUP_CONCAT(PriceGroupID) FROM promotionpricegroup WHERE Deleted = 1"))
+            Page = PostBack("promotion_setup.aspx?action=delete&PriceGroupID=4", Page)
             Assert.DoesNotContain("Buy 2 Get 1", Names(Page))
             Assert.Equal("2,4", Sql("SELECT GROUP_CONCAT(PriceGroupID ORDER BY PriceGroupID) FROM promotionpricegroup WHERE Deleted = 1"))
         Finally
@@ -111,7 +119,9 @@ Public Class PromotionSetupTests
             Assert.Equal("3", Sql("SELECT GROUP_CONCAT(PriceGroupID) FROM promotionpricegroup WHERE PriceGroupID IN (3, 5, 7) AND Activated = 1"))
             Page = GetPage("promotion_setup.aspx")
             Assert.Contains("checkbl.gif", Row(Page, "Member 20 Off")) : Assert.Contains(">Deactivate</a>", Row(Page, "Member 20 Off"))
-            Page = GetPage("promotion_setup.aspx?action=activation&PriceGroupID=3&ChangeActivateValue=0")
+            GetPage("promotion_setup.aspx?action=activation&PriceGroupID=3&ChangeActivateValue=0")
+            Assert.Equal(1, Sql("SELECT Activated FROM promotionpricegroup WHERE PriceGroupID = 3"))
+            Page = PostBack("promotion_setup.aspx?action=activation&PriceGroupID=3&ChangeActivateValue=0", Page)
             Assert.Equal(0, Sql("SELECT Activated FROM promotionpricegroup WHERE PriceGroupID = 3"))
             Assert.Contains("crossbl.gif", Row(Page, "Member 20 Off"))
         Finally
@@ -143,8 +153,9 @@ Public Class PromotionSetupTests
     End Sub
 
     <Fact> Sub ValuesThatAreNotNumbersChangeNothing()
-        GetPage("promotion_setup.aspx?action=delete&PriceGroupID=x1")
-        GetPage("promotion_setup.aspx?action=activation&PriceGroupID=1&ChangeActivateValue=no")
+        Dim Page = GetPage("promotion_setup.aspx")
+        PostBack("promotion_setup.aspx?action=delete&PriceGroupID=x1", Page)
+        PostBack("promotion_setup.aspx?action=activation&PriceGroupID=1&ChangeActivateValue=no", Page)
         Assert.Equal(0L, Sql("SELECT COUNT(*) FROM promotionpricegroup WHERE Deleted = 1 OR (PriceGroupID = 1 AND Activated = 0)"))
         GetPage("promotion_setup.aspx?ToLangID=2")
         Assert.Contains("ตั้งค่าโปรโมชั่น</span>", GetPage("promotion_setup.aspx?ToLangID=en"))
