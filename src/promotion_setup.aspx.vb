@@ -186,6 +186,7 @@ Public Class Promotions_Promotion_Setup
 
     Public Sub ViewReport()
         Dim dtPromotionPriceGroup As New DataTable
+        Index = 0
         dtPromotionPriceGroup = GetPromotionPriceGroup(objCnn, objDB, ddlActivated.SelectedValue)
         If (dtPromotionPriceGroup.Rows.Count > 0) Then
             Result.DataSource = dtPromotionPriceGroup

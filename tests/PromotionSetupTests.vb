@@ -117,6 +117,10 @@ Public Class PromotionSetupTests
             Page = PostBack(Link, Page, "__EVENTTARGET", "Result$ctl02$lbnActivePro")
             Assert.Equal({"Staff Commission", "Weekend Drinks"}, Names(Page))
             Assert.Equal("3", Sql("SELECT GROUP_CONCAT(PriceGroupID) FROM promotionpricegroup WHERE PriceGroupID IN (3, 5, 7) AND Activated = 1"))
+            ' The page it returns posts back without the action, and a row's delete button takes that row.
+            Page = PostBack(FormAction(Page), Page, "Result$ctl02$LnkDeleted.x", "1", "Result$ctl02$LnkDeleted.y", "1")
+            Assert.Equal({"Weekend Drinks"}, Names(Page))
+            Assert.Equal("5", Sql("SELECT GROUP_CONCAT(PriceGroupID) FROM promotionpricegroup WHERE Deleted = 1"))
             Page = GetPage("promotion_setup.aspx")
             Assert.Contains("checkbl.gif", Row(Page, "Member 20 Off")) : Assert.Contains(">Deactivate</a>", Row(Page, "Member 20 Off"))
             GetPage("promotion_setup.aspx?action=activation&PriceGroupID=3&ChangeActivateValue=0")
@@ -125,7 +129,7 @@ Public Class PromotionSetupTests
             Assert.Equal(0, Sql("SELECT Activated FROM promotionpricegroup WHERE PriceGroupID = 3"))
             Assert.Contains("crossbl.gif", Row(Page, "Member 20 Off"))
         Finally
-            Sql("UPDATE promotionpricegroup SET Activated = 0 WHERE PriceGroupID IN (3, 5, 7)")
+            Sql("UPDATE promotionpricegroup SET Activated = 0, Deleted = 0 WHERE PriceGroupID IN (3, 5, 7)")
         End Try
     End Sub
 
