@@ -62,7 +62,7 @@ Public Class Promotions_Promotion_Setup
                 Dim strTmp As String = ""
                 Dim dtLangText As DataTable
                 Dim dtPage As DataTable
-                dtLangText = getProp.GetLang(strTmp, dtPage, FileName & "?ID" & Request.QueryString("ID") & "&Order=" & _
+                dtLangText = getProp.GetLang(strTmp, dtPage, FileName & "?ID=" & Request.QueryString("ID") & "&Order=" & _
                 Request.QueryString("Order") & "&GroupID=" & Request.QueryString("GroupID"), 0, 1, -1, Request, objCnn)
 
                 Dim SessionLang As String = "lang" & Session("LangID").ToString
