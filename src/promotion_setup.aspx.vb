@@ -96,7 +96,6 @@ Public Class Promotions_Promotion_Setup
 
     Sub SetLanguage()
         Try
-            Dim f As Integer = 0
             Dim LangInfo As New List(Of Language_Data)
             Dim LangFileName As String = "Language02.xml"
             Dim SourceLanguageFilePath As String = Request.PhysicalApplicationPath
@@ -107,19 +106,15 @@ Public Class Promotions_Promotion_Setup
             lb99.Text = LangInfo(0).Lang
             LangInfo = ListLangInfo(10001, 1, -1, Session("LangID"), SourceLanguageFilePath)
             Dim Lang0 As Label
-            Dim StrLang1 As String
             For z = 0 To LangInfo.Count - 1
                 Lang0 = CType(PromotionSetup.FindControl("lb" & z), Label)
                 Try
-                    StrLang1 = ""
-                    StrLang1 = LangInfo(z).Lang.ToString
-                    Lang0.Text = "" & StrLang1
+                    Lang0.Text = LangInfo(z).Lang.ToString
                 Catch ex As Exception
                 End Try
             Next
 
             LangInfo = ListLangInfo(10001, 3, -1, Session("LangID"), SourceLanguageFilePath)
-            Dim NRow As New TableRow
             Dim colField As System.Web.UI.WebControls.DataControlField
             For i As Integer = 0 To Result.Columns.Count - 1
                 colField = Result.Columns(i)
@@ -248,8 +243,6 @@ Public Class Promotions_Promotion_Setup
                 If IsDate(DataBinder.Eval(e.Row.DataItem, "PriceToDate")) Then
                     Dim PriceToDate As Date
                     PriceToDate = CDate(DataBinder.Eval(e.Row.DataItem, "PriceToDate"))
-                    Dim DayExpireDate As Date
-                    DayExpireDate = CDate(Now).AddYears(0)
                     If PriceToDate < Today.Date Then
                         lbStatus.ForeColor = Drawing.Color.Red
                         lbStatus.Text = "Expired"
@@ -302,7 +295,7 @@ Public Class Promotions_Promotion_Setup
                 LnkEdit.PostBackUrl = "Promotion_Price_Edit.aspx?PriceGroupID=" & DataBinder.Eval(e.Row.DataItem, "PriceGroupID").ToString
                 LnkDeleted.Attributes.Add("OnClick", "javascript:return confirm('Do you want to remove promotions : " + HttpUtility.JavaScriptStringEncode(DataBinder.Eval(e.Row.DataItem, "PromotionPriceName")) & "')")
                 LnkDeleted.CommandName = "Deleted"
-                Dim strURLHttp As String = "promotion_setup.aspx?action=activation&PriceGroupID=" & DataBinder.Eval(e.Row.DataItem, "PriceGroupID").ToString & "&ChangeActivateValue=" & DataBinder.Eval(e.Row.DataItem, "ActivePermission").ToString & ""
+                Dim strURLHttp As String = "promotion_setup.aspx?action=activation&PriceGroupID=" & DataBinder.Eval(e.Row.DataItem, "PriceGroupID").ToString & "&ChangeActivateValue=" & DataBinder.Eval(e.Row.DataItem, "ActivePermission").ToString
                 lbnActivePro.PostBackUrl = strURLHttp
 
                 If Activated = 1 Then
